@@ -72,12 +72,12 @@ Public Class SentVentasConfig
             cmd.Parameters.AddWithValue("@ModificaPrecio", ValorSql(modificaPrecio))
             cmd.Parameters.AddWithValue("@StockNegativo", ValorSql(stockNegativo))
             cmd.Parameters.AddWithValue("@Cliente", ValorSql(cliente))
-            ' Unlike ValorSql, this sends Nothing as an empty string, not DBNull. The text "NULL"
-            ' is also sent as written.
+            ' Unlike the dates, the number goes without ValorSql: Nothing is sent as an empty
+            ' string, not DBNull, and the text "NULL" as written.
             cmd.Parameters.AddWithValue("@NroTimbrado", If(nrotimbrado, ""))
-            cmd.Parameters.AddWithValue("@FechaValidez", If(fechavalides, ""))
-            cmd.Parameters.AddWithValue("@FechaDesde", If(FECHADESDE, ""))
-            cmd.Parameters.AddWithValue("@FechaHasta", If(FECHAHASTA, ""))
+            cmd.Parameters.AddWithValue("@FechaValidez", ValorSql(fechavalides))
+            cmd.Parameters.AddWithValue("@FechaDesde", ValorSql(FECHADESDE))
+            cmd.Parameters.AddWithValue("@FechaHasta", ValorSql(FECHAHASTA))
             cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
 
@@ -158,9 +158,9 @@ Public Class SentVentasConfig
             cmd.Parameters.AddWithValue("@StockNegativo", ValorSql(stock_negativo))
             cmd.Parameters.AddWithValue("@Cliente", ValorSql(cliente))
             cmd.Parameters.AddWithValue("@NroTimbrado", If(nrotimbrado, ""))
-            cmd.Parameters.AddWithValue("@FechaValidez", If(fechavalides, ""))
-            cmd.Parameters.AddWithValue("@FechaDesde", If(FECHADESDE, ""))
-            cmd.Parameters.AddWithValue("@FechaHasta", If(FECHAHASTA, ""))
+            cmd.Parameters.AddWithValue("@FechaValidez", ValorSql(fechavalides))
+            cmd.Parameters.AddWithValue("@FechaDesde", ValorSql(FECHADESDE))
+            cmd.Parameters.AddWithValue("@FechaHasta", ValorSql(FECHAHASTA))
             cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
 

@@ -22,6 +22,8 @@ Public Class SentVentasConfigTests
         Return tabla
     End Function
 
+    Const FechasNulas As String = "FECHAVALIDEZ IS NULL AND FECHADESDE IS NULL AND FECHAHASTA IS NULL"
+
     ' The audit rows whose second description starts with this due date.
     Private Function Auditorias(ByVal vencimiento As String) As DataTable
         Return Consulta("SELECT * FROM AUDITORIA WHERE DESCRIPCION2 LIKE 'Vencimiento Factura = " & vencimiento & " -%'")
@@ -40,6 +42,10 @@ Public Class SentVentasConfigTests
                      {auditoria.Rows(0)("FORMULARIO"), auditoria.Rows(0)("SUCURSAL"), auditoria.Rows(0)("DESCRIPCION1"), _
                       CStr(auditoria.Rows(0)("ALTA")), CStr(auditoria.Rows(0)("MODIFICACION"))})
         Assert.EndsWith("Clientes Generales = Gomez Ana", auditoria.Rows(0)("DESCRIPCION2"))
+
+        ' Empty dates are stored as NULL, not as text that SQL Server would take for 01/01/1900.
+        Assert.True(config.Insertar("31", "5", "S", "N", "N", 1, 2, 3, 4, "0", 7, 7, 5, 1, 2, "123", "", 1, "", ""))
+        Assert.Equal(1, Consulta("SELECT CODCONFIG FROM VENTASCONFIG WHERE CODEMPRESA = 7 AND " & FechasNulas).Rows.Count)
     End Sub
 
     <Fact>
@@ -61,6 +67,9 @@ Public Class SentVentasConfigTests
         Assert.True(config.Modificar(codigo, "50", "10", "N", "S", 0, 0, 0, 0, "S", "1", 7, 2, 0, 2, 1, "999", _
                                      "01/01/2028", 2, "01/03/2026", "31/03/2026"))
         Assert.Equal("45", config.DsRecorrerDescripcion(codigo, 1).Rows(0)("VENCIMIENTOFACTURA"))
+
+        Assert.True(config.Modificar(codigo, "45", "10", "N", "S", 0, 0, 0, 0, "S", "1", 7, 1, 0, 2, 1, "999", "", 2, "", ""))
+        Assert.Equal(1, Consulta("SELECT CODCONFIG FROM VENTASCONFIG WHERE CODCONFIG = " & codigo & " AND " & FechasNulas).Rows.Count)
     End Sub
 
     <Fact>
