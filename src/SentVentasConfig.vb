@@ -97,14 +97,11 @@ Public Class SentVentasConfig
 
         Catch ex As Exception
             Try
-                ' Rolls back by the name given in BeginTransaction. If the rollback itself throws
-                ' a SqlException while the connection is still set, the method returns False
-                ' without showing the message.
+                ' Rolls back by the name given in BeginTransaction. If the rollback itself fails,
+                ' as when the server has already rolled back (a deadlock, say), the first error is
+                ' still shown below.
                 myTrans.Rollback("InsertarVentasConfig")
-            Catch ex2 As SqlException
-                If Not myTrans.Connection Is Nothing Then
-                    Return False
-                End If
+            Catch ex2 As Exception
             End Try
             MsgBox(ex.ToString)
             Return False
@@ -182,7 +179,7 @@ Public Class SentVentasConfig
             MsgBox(ex.ToString)
             Try
                 myTrans.Rollback("ModificarVentasConfig")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return False
                 End If
@@ -224,7 +221,7 @@ Public Class SentVentasConfig
 
             Try
                 myTrans.Rollback("EliminarVentasConfig")
-            Catch ex2 As SqlException
+            Catch ex2 As Exception
                 If Not myTrans.Connection Is Nothing Then
                     Return False
                 End If
