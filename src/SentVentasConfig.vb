@@ -247,10 +247,9 @@ Public Class SentVentasConfig
             cmd.CommandText = sql
 
             da = New SqlDataAdapter(cmd)
-            ' Exceptions are swallowed here, so a failure returns an empty table with no message.
             da.Fill(dtCodigo)
         Catch ex As Exception
-
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
